@@ -8,7 +8,7 @@ Imports Teigha.Runtime
 Public Class md_Commands
 
     'Network License checker
-    Private Shared networkLicenceReferences As List(Of String)
+    Private Shared networkLicenceReferences As New List(Of String)
 
 
     Public Shared Sub networkLicenseChanged(msg As String)
@@ -16,6 +16,7 @@ Public Class md_Commands
         ' reference, so an identical repeated notice is not printed again.
         If networkLicenceReferences Is Nothing OrElse networkLicenceReferences.Count = 0 OrElse networkLicenceReferences.Last <> msg Then
             Application.DocumentManager.MdiActiveDocument.Editor.WriteMessage(msg & vbLf) 'New line every time a change happens
+            networkLicenceReferences.Add(msg)
         End If
     End Sub
 

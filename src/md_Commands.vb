@@ -101,7 +101,7 @@ Public Class md_Commands
         Dim TrialLimit As Integer
 
         Dim AlternativeMessage1 As String
-        Dim AlernativeMessage2 As String
+        Dim AlternativeMessage2 As String
         Dim AlternativeMessage3 As String
 
         Dim UseComputerNameAsID As Boolean = False
@@ -152,7 +152,7 @@ Public Class md_Commands
             If strProductVersion = "" Then strProductVersion = LicenseStrings.DefaultProductVersion()
 
             AlternativeMessage1 = ""
-            AlernativeMessage2 = ""
+            AlternativeMessage2 = ""
             AlternativeMessage3 = ""
 
             ' Arguments 5 to 12 are read in order inside one Try. The first missing or mistyped
@@ -161,7 +161,7 @@ Public Class md_Commands
                 TrialMode = args.AsArray()(5).Value
                 TrialLimit = args.AsArray()(6).Value
                 AlternativeMessage1 = args.AsArray()(7).Value
-                AlernativeMessage2 = args.AsArray()(8).Value
+                AlternativeMessage2 = args.AsArray()(8).Value
                 AlternativeMessage3 = args.AsArray()(9).Value
                 UseComputerNameAsID = args.AsArray()(10).Value
                 IsPurchasedTrial = args.AsArray()(11).Value
@@ -190,10 +190,10 @@ Public Class md_Commands
                 AlternativeMessage1 = ""
             End If
 
-            If AlernativeMessage2 <> "" Then
-                License_Options.AlternativeMessage1 = AlernativeMessage2
+            If AlternativeMessage2 <> "" Then
+                License_Options.AlternativeMessage1 = AlternativeMessage2
             Else
-                AlernativeMessage2 = ""
+                AlternativeMessage2 = ""
             End If
 
             If AlternativeMessage3 <> "" Then
